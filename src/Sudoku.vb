@@ -48,15 +48,15 @@ Module Sudoku
             Next
         Next
 
-        For Each rowOffset In New Integer() {0, 3, 6}
-            For Each colOffset In New Integer() {0, 27, 54}
+        For Each colOffset In New Integer() {0, 3, 6}
+            For Each rowOffset In New Integer() {0, 27, 54}
                 For rowOuter = 0 To 2
                     For Each rowInner In New Integer() {0, 9, 18}
                         For colOuter = 0 To 2
                             For Each colInner In New Integer() {0, 9, 18}
 
                                 ' rowOffset + colOffset is a box's top-left cell and rowOuter +
-                                ' rowInner a position within it; e.g. 3 + 27 = 30, and 2 + 18 then
+                                ' rowInner a position within it; e.g. 27 + 3 = 30, and 2 + 18 then
                                 ' gives cell 50. Cells already added as row or column neighbors
                                 ' are skipped, since Hashtable.Add throws on a duplicate key.
                                 If (rowOuter + rowInner <> colOuter + colInner) AndAlso _
