@@ -299,7 +299,7 @@ Module Sudoku
 
                     ' Copy out guess value because it can be removed
                     ' from the list...
-                    GuessValue = Integer.Parse(EnumerateValues.Current.ToString())
+                    GuessValue = EnumerateValues.Current
                     If DEBUG = True Then Console.WriteLine("Testing guess " & GuessValue & " at " & Col)
 
                     ' Eliminate all other possibilities for the value
